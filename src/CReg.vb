@@ -57,14 +57,14 @@ Public Class CReg
     As Boolean
     End Function
 
-    Public Shared HKCR As IntPtr
+    Public Shared HKCR As IntPtr = intPtrkeyName("HKCR")
 
-    Public Shared HKCU As IntPtr
+    Public Shared HKCU As IntPtr = intPtrkeyName("HKCU")
 
-    Public Shared HKLM As IntPtr
+    Public Shared HKLM As IntPtr = intPtrkeyName("HKLM")
 
 
-    Public Shared HKU As IntPtr
+    Public Shared HKU As IntPtr = intPtrkeyName("HKU")
 
     <DllImport("coredll.dll", EntryPoint:="RegCreateKeyEx", SetLastError:=True)> _
     Private Shared Function RegCreateKeyEx _
@@ -415,14 +415,14 @@ Public Class CReg
                 Return hr
             End If
             Dim ftLastWriteTime As Integer = 0
-            ' cbName is in-out: the call replaces it with the name length, so it is reset to 200
-            ' before the next index.
+            ' cbName is in-out: the call replaces it with the name length in characters, so only
+            ' that many are decoded, and it is reset to 200 before the next index.
             Dim cbName As Integer = 200
             Dim lpName(200) As Byte
             While (i < 50)
                 hr = RegEnumKeyEx(hkeyResult, i, lpName, cbName, 0, 0, 0, 0)
                 If (hr = 0) Then
-                    strName(i) = Encoding.Unicode.GetString(lpName, 0, lpName.Length)
+                    strName(i) = Encoding.Unicode.GetString(lpName, 0, cbName * 2)
                     i = i + 1
                     intStep = lpName.Length
                     cbName = 200

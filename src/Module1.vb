@@ -88,19 +88,18 @@ Module Module1
                 File.Delete(MyFile)
             End If
 
-            ' Deletes the innermost folder first. Each parent is removed only when it has no
-            ' subfolders left. A parent that still holds files makes Directory.Delete throw, and
-            ' the remaining deletions are skipped.
+            ' Deletes the innermost folder first. Each parent is removed only when nothing is
+            ' left in it.
             If Directory.Exists(strELODir) Then
                 Directory.Delete(strELODir, True)
             End If
             If Directory.Exists(strTouchDir) Then
-                If Directory.GetDirectories(strTouchDir).Length = 0 Then
+                If Directory.GetFileSystemEntries(strTouchDir).Length = 0 Then
                     Directory.Delete(strTouchDir)
                 End If
             End If
             If Directory.Exists(strElotouchDir) Then
-                If Directory.GetDirectories(strElotouchDir).Length = 0 Then
+                If Directory.GetFileSystemEntries(strElotouchDir).Length = 0 Then
                     Directory.Delete(strElotouchDir)
                 End If
             End If
