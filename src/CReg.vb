@@ -412,13 +412,13 @@ Public Class CReg
             hr = RegOpenKeyEx(RootKey, _
             keyName, 0, KeyAccess.None, hkeyResult)
             If (0 <> hr) Then
-                Return hr
+                Return 0
             End If
             Dim ftLastWriteTime As Integer = 0
             ' cbName is in-out: the call replaces it with the name length in characters, so only
             ' that many are decoded, and it is reset to 200 before the next index.
             Dim cbName As Integer = 200
-            Dim lpName(200) As Byte
+            Dim lpName(cbName * 2) As Byte
             While (i < 50)
                 hr = RegEnumKeyEx(hkeyResult, i, lpName, cbName, 0, 0, 0, 0)
                 If (hr = 0) Then

@@ -57,7 +57,7 @@ Module Module1
 
             End If
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
     End Sub

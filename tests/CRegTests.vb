@@ -51,10 +51,14 @@ Public Class CRegTests
     Public Sub EnumKeyGivesTheExactSubkeyNames()
         CReg.CreateKey(CReg.HKLM, "Test\LongerName")
         CReg.CreateKey(CReg.HKLM, "Test\01")
+        Dim longName As New String("X"c, 150)
+        CReg.CreateKey(CReg.HKLM, "Test\" & longName)
         Dim names(50) As String
-        Assert.Equal(2, CReg.EnumKey(CReg.HKLM, "Test", names))
+        Assert.Equal(3, CReg.EnumKey(CReg.HKLM, "Test", names))
         Assert.Equal("01", names(0))
         Assert.Equal("LongerName", names(1))
+        Assert.Equal(longName, names(2))
+        Assert.Equal(0, CReg.EnumKey(CReg.HKLM, "Missing", names))
     End Sub
 
     <Fact>
