@@ -152,7 +152,7 @@ Public Class CReg
         ByVal lpReserved As Integer, _
         ByVal lpClass As String, _
         ByRef lpcbClass As Integer, _
-        ByVal ByVallpftLastWriteTime As Integer) As Integer
+        ByVal lpftLastWriteTime As Integer) As Integer
     End Function
 
     <DllImport("coredll.dll", EntryPoint:="RegEnumKey", SetLastError:=True)> _

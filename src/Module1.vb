@@ -64,14 +64,14 @@ Module Module1
 
     Public Sub DeleteFiles()
         Dim MyFile As String
-        Dim strElotouchDir = "\System_Disk\Drivers"
+        Dim strDriversDir = "\System_Disk\Drivers"
         Dim strTouchDir = "\System_Disk\Drivers\Serial_TOUCH"
         Dim strELODir = "\System_Disk\Drivers\Serial_TOUCH\ELO"
 
 
         Dim ProgPath As String = "\Windows\Programs\Serial_TOUCH\ELO"
-        Dim aELO As String = "\Windows\程式集\Serial_TOUCH\ELO"
-        Dim ELO As String = "\Windows\程序\Serial_TOUCH\ELO"
+        Dim TraditionalProgPath As String = "\Windows\程式集\Serial_TOUCH\ELO"
+        Dim SimplifiedProgPath As String = "\Windows\程序\Serial_TOUCH\ELO"
 
 
         Dim icpPath As String = "\System_Disk\LANNOTRA\System"
@@ -98,9 +98,9 @@ Module Module1
                     Directory.Delete(strTouchDir)
                 End If
             End If
-            If Directory.Exists(strElotouchDir) Then
-                If Directory.GetFileSystemEntries(strElotouchDir).Length = 0 Then
-                    Directory.Delete(strElotouchDir)
+            If Directory.Exists(strDriversDir) Then
+                If Directory.GetFileSystemEntries(strDriversDir).Length = 0 Then
+                    Directory.Delete(strDriversDir)
                 End If
             End If
 
@@ -110,12 +110,12 @@ Module Module1
                 Directory.Delete(ProgPath, True)
             End If
 
-            If Directory.Exists(aELO) Then
-                Directory.Delete(aELO, True)
+            If Directory.Exists(TraditionalProgPath) Then
+                Directory.Delete(TraditionalProgPath, True)
             End If
 
-            If Directory.Exists(ELO) Then
-                Directory.Delete(ELO, True)
+            If Directory.Exists(SimplifiedProgPath) Then
+                Directory.Delete(SimplifiedProgPath, True)
             End If
 
 
