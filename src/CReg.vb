@@ -414,7 +414,6 @@ Public Class CReg
             If (0 <> hr) Then
                 Return 0
             End If
-            Dim ftLastWriteTime As Integer = 0
             ' cbName is in-out: the call replaces it with the name length in characters, so only
             ' that many are decoded, and it is reset to 200 before the next index.
             Dim cbName As Integer = 200
@@ -452,10 +451,7 @@ Public Class CReg
     ''' </summary>
     Public Shared Function LoadDriver(ByVal strKeyPath As String) As Integer
         Try
-            Dim hLCM As IntPtr
-            hLCM = CType(0, IntPtr)
-            hLCM = ActivateDevice(strKeyPath, 0)
-            LoadDriver = hLCM.ToInt32()
+            LoadDriver = ActivateDevice(strKeyPath, 0).ToInt32()
         Catch ex As Exception
 
         End Try

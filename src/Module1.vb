@@ -31,7 +31,6 @@ Module Module1
     Public Sub DeActiveDevice()
         Dim iNumkey, i As Integer
         Dim strKeysource As String = "Drivers\Active"
-        Dim hkeyResult As IntPtr = IntPtr.Zero
         Dim strName(50) As String
         Dim descrip As String
 
@@ -127,18 +126,17 @@ Module Module1
     Public Sub removeReg()
 
         Try
-            Dim i As Integer
             Dim strKeyName As String
 
             ' Result codes are ignored, so a key that is already gone does not stop the others.
             strKeyName = "\HARDWARE\DEVICEMAP\TOUCH"
-            i = CReg.DeleteKey(CReg.HKLM, strKeyName)
+            CReg.DeleteKey(CReg.HKLM, strKeyName)
 
             strKeyName = "Drivers\BuiltOut\EloTouch"
-            i = CReg.DeleteKey(CReg.HKLM, strKeyName)
+            CReg.DeleteKey(CReg.HKLM, strKeyName)
 
             strKeyName = "SOFTWARE\Apps\LANNOTRA Serial ELO"
-            i = CReg.DeleteKey(CReg.HKLM, strKeyName)
+            CReg.DeleteKey(CReg.HKLM, strKeyName)
 
             System.Threading.Thread.Sleep(1000)
             ' Flushes so the deletions are written out before the suggested reboot.
