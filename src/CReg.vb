@@ -119,7 +119,7 @@ Public Class CReg
             Case "HKCU"
                 intPtrkeyName = New System.IntPtr(&H80000001)
             Case "HKLM"
-                intPtrkeyName = New System.IntPtr(&H80000002)
+                intPtrkeyName = New System.IntPtr(HKEY_LOCAL_MACHINE)
             Case "HKU"
                 intPtrkeyName = New System.IntPtr(&H80000003)
         End Select
@@ -204,7 +204,7 @@ Public Class CReg
         Try
             rslt = RegOpenKeyEx(RootKey, _
                 keyName, 0, KeyAccess.None, hkeyResult)
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
 
@@ -235,7 +235,7 @@ Public Class CReg
         Try
             rslt = RegOpenKeyEx(RootKey, keyName, 0, KeyAccess.None, hkeyResult)
 
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
 
@@ -269,14 +269,14 @@ Public Class CReg
             'Open the key
             rslt = RegOpenKeyEx(RootKey, _
                  keyName, 0, KeyAccess.None, hkeyResult)
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
 
             'Read the value
             rslt = RegQueryValueEx(hkeyResult, _
                     valueName, IntPtr.Zero, type, Nothing, dataSize)
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
             ' The first query passes no buffer and leaves the stored size in dataSize. New
@@ -285,7 +285,7 @@ Public Class CReg
             dataBuf = New Byte(dataSize) {}
             rslt = RegQueryValueEx(hkeyResult, _
                 valueName, IntPtr.Zero, type, dataBuf, dataSize)
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
             ' Drops the two-byte UTF-16 terminator: a stored "ELO" is 8 bytes, and 6 of them are
@@ -293,7 +293,7 @@ Public Class CReg
             ' throws.
             stringResult = Encoding.Unicode.GetString(dataBuf, 0, dataSize - 2)
 
-            Return 0
+            Return ERROR_SUCCESS
 
         Finally
             If (IntPtr.Zero.ToInt32() <> hkeyResult.ToInt32()) Then
@@ -322,7 +322,7 @@ Public Class CReg
             rslt = RegOpenKeyEx(RootKey, _
                 keyName, 0, KeyAccess.None, hkeyResult)
 
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
 
@@ -346,7 +346,7 @@ Public Class CReg
 
             ' Check for the failure - if it failed, then
             ' specified value wasn't found.
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
 
@@ -354,7 +354,7 @@ Public Class CReg
             dwordResult = BitConverter.ToInt32(dataBuf, 0)
 
 
-            Return 0
+            Return ERROR_SUCCESS
         Finally
             If (IntPtr.Zero.ToInt32() <> hkeyResult.ToInt32()) Then
                 RegCloseKey(hkeyResult)
@@ -372,7 +372,7 @@ Public Class CReg
 
         Try
             rslt = RegOpenKeyEx(RootKey, keyName, 0, KeyAccess.None, hkeyResult)
-            If (0 <> rslt) Then
+            If (ERROR_SUCCESS <> rslt) Then
                 Return rslt
             End If
 
@@ -411,7 +411,7 @@ Public Class CReg
             Dim hr As Integer
             hr = RegOpenKeyEx(RootKey, _
             keyName, 0, KeyAccess.None, hkeyResult)
-            If (0 <> hr) Then
+            If (ERROR_SUCCESS <> hr) Then
                 Return 0
             End If
             ' cbName is in-out: the call replaces it with the name length in characters, so only
@@ -420,7 +420,7 @@ Public Class CReg
             Dim lpName(cbName * 2) As Byte
             While (i < 50)
                 hr = RegEnumKeyEx(hkeyResult, i, lpName, cbName, 0, 0, 0, 0)
-                If (hr = 0) Then
+                If (hr = ERROR_SUCCESS) Then
                     strName(i) = Encoding.Unicode.GetString(lpName, 0, cbName * 2)
                     i = i + 1
                     intStep = lpName.Length
@@ -466,7 +466,7 @@ Public Class CReg
             Dim dwHnd As Integer
             Dim iResult As Integer = GetDWORDValue(HKLM, strKeyPath, "Hnd", dwHnd)
 
-            If iResult = 0 Then
+            If iResult = ERROR_SUCCESS Then
                 Dim HandleToClose As IntPtr = CType(dwHnd, IntPtr)
                 DeactivateDevice(HandleToClose)
             End If
